@@ -1,0 +1,4 @@
+Partial Public Class WebApiApplication
+    Inherits System.Web.HttpApplication
+    
+End Class

@@ -1,0 +1,55 @@
+Imports System.Data.SqlClient
+
+Public Class clstGeneral
+    Friend Shared Function ConfigValue(cnn As SqlConnection, strKey As String) As String
+        Dim strResult As String = ""
+        Dim strSQL As String = "" & _
+            "SELECT fldConfigValue " & _
+            "FROM CONFIG " & _
+            "WHERE fldConfigKey = @Key;"
+
+        Using dbTest As New SqlCommand(strSQL, cnn)
+            dbTest.Parameters.Add(New SqlParameter("Key", strKey))
+
+            Dim drTest As SqlDataReader = dbTest.ExecuteReader()
+            While drTest.Read
+                strResult = If(drTest.IsDBNull(0), "", drTest.GetString(0))
+            End While
+            drTest.Close()
+        End Using
+
+        Return strResult
+    End Function
+
+    Friend Shared Function ConfigValue(strSqlConnection As String, strKey As String) As String
+        Dim strResult As String = ""
+        Using cnn As New SqlConnection(strSqlConnection)
+            cnn.Open()
+            Try
+                strResult = clstGeneral.ConfigValue(cnn, strKey)
+            Finally
+                cnn.Close()
+            End Try
+        End Using
+        Return strResult
+    End Function
+
+
+    Friend Shared Function Test(strSqlConnection As String) As String
+        Dim intResult As Integer = 0
+        Dim strSQL As String = "SELECT 1;"
+        Using cnn As New SqlConnection(strSqlConnection)
+            cnn.Open()
+            Try
+                Using db As New SqlCommand(strSQL, cnn)
+                    intResult = db.ExecuteNonQuery()
+                End Using
+            Finally
+                cnn.Close()
+            End Try
+        End Using
+
+        Return CStr(intResult)
+
+    End Function
+End Class
