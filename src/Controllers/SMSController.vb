@@ -6,7 +6,7 @@ Imports System.Web
 Imports System.Net.Http
 Imports Newtonsoft.Json
 Imports System.Net.Mail
-Imports Valtatia.OAuth2.Smtp
+Imports Existco.OAuth2.Smtp
 
 Namespace Controllers
 Public Class SMSController
