@@ -17,10 +17,22 @@ stop() {
   done
 }
 
+# the stand-ins: SQL Server on 14330 (SQLite files in run/db)
+start_stubs() {
+  nohup dotnet "$ROOT/stubs/Servers/bin/Servers.dll" tds=14330 data="$RUN/db" schema="$ROOT/src/App_Data" >> "$RUN/servers.log" 2>&1 &
+  echo $! > "$RUN/servers.pid"
+  for i in $(seq 1 30); do (echo > /dev/tcp/127.0.0.1/14330) 2>/dev/null && break; sleep 0.5; done
+}
+
 if [ "$1" = "stop" ]; then stop; exit 0; fi
+# `./start.sh stubs` (re)starts only the stand-ins
+if [ "$1" = "stubs" ]; then start_stubs; exit 0; fi
 stop
 mkdir -p "$RUN"
 [ -f "$ROOT/src/bin/FentaNex.dll" ] || dotnet build "$ROOT/src/FentaNex.vbproj" -nologo -v q
+[ -f "$ROOT/stubs/Servers/bin/Servers.dll" ] || dotnet build "$ROOT/stubs/Servers/Servers.vbproj" -nologo -v q
+
+start_stubs
 
 cat > "$RUN/nginx.conf" <<CONF
 worker_processes 1;

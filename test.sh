@@ -3,7 +3,7 @@
 # against the started service under Mono, and stops everything again.
 ROOT=$(cd "$(dirname "$0")" && pwd)
 cd "$ROOT"
-dotnet build tests/FentaNex.Tests.vbproj -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
+{ dotnet build stubs/Servers/Servers.vbproj -nologo -v q && dotnet build tests/FentaNex.Tests.vbproj -nologo -v q; } || { echo "0 passed, 1 failed"; exit 1; }
 ./start.sh
 mono tests/bin/FentaNex.Tests.exe
 rc=$?

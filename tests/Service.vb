@@ -1,10 +1,39 @@
+Imports System.Data.SqlClient
 Imports System.Xml.Linq
+Imports Newtonsoft.Json.Linq
 
 ''' <summary>Calls the started service as a user does, with the ApiKey set in src/Web.config.</summary>
 Public Class Service
     Public Shared ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("SERVICE_URL"), "http://127.0.0.1:8080/")
     Public Shared ReadOnly RepoRoot As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", ".."))
-    Public Shared ReadOnly ApiKey As String = XDocument.Load(IO.Path.Combine(RepoRoot, "src", "Web.config")).Descendants("setting").First(Function(e) e.Attribute("name").Value = "ApiKey").Value.Trim()
+    Public Shared ReadOnly ApiKey As String = Setting("ApiKey")
+    Public Shared ReadOnly AttachmentFolder As String = IO.Path.Combine(RepoRoot, "run", "attachments")
+
+    Public Shared Function Setting(strName As String) As String
+        Return XDocument.Load(IO.Path.Combine(RepoRoot, "src", "Web.config")).Descendants("setting").First(Function(e) e.Attribute("name").Value = strName).Value.Trim()
+    End Function
+
+    ' Sets (or, with Nothing, removes) a Config value in the IXRORIO database, as an admin does
+    Public Shared Sub SetConfig(strKey As String, strValue As String)
+        Using cnn As New SqlConnection(Setting("ConnectionStringIXRORIO"))
+            cnn.Open()
+            Using cmd As New SqlCommand("DELETE FROM [Config] WHERE [fldConfigKey] = @Key", cnn)
+                cmd.Parameters.AddWithValue("@Key", strKey)
+                cmd.ExecuteNonQuery()
+            End Using
+            If strValue IsNot Nothing Then
+                Using cmd As New SqlCommand("INSERT INTO [Config] ([fldConfigKey], [fldConfigValue]) VALUES (@Key, @Value)", cnn)
+                    cmd.Parameters.AddWithValue("@Key", strKey)
+                    cmd.Parameters.AddWithValue("@Value", strValue)
+                    cmd.ExecuteNonQuery()
+                End Using
+            End If
+        End Using
+    End Sub
+
+    Public Shared Function Json(method As HttpMethod, path As String, Optional content As HttpContent = Nothing) As JToken
+        Return JToken.Parse(Call200(method, path, content))
+    End Function
 
     Public Shared Function Send(method As HttpMethod, path As String, Optional content As HttpContent = Nothing, Optional key As String = Nothing) As HttpResponseMessage
         Using client As New HttpClient()
