@@ -17,11 +17,13 @@ stop() {
   done
 }
 
-# the stand-ins: SQL Server on 14330 (SQLite files in run/db)
+# the stand-ins: SQL Server on 14330 (SQLite files in run/db), SMTP on 2525 and the OAuth2 token
+# endpoints with Gmail's send API on 8089 (messages in run/mail)
 start_stubs() {
-  nohup dotnet "$ROOT/stubs/Servers/bin/Servers.dll" tds=14330 data="$RUN/db" schema="$ROOT/src/App_Data" >> "$RUN/servers.log" 2>&1 &
+  nohup dotnet "$ROOT/stubs/Servers/bin/Servers.dll" tds=14330 data="$RUN/db" schema="$ROOT/src/App_Data" \
+    smtp=2525 http=8089 mail="$RUN/mail" >> "$RUN/servers.log" 2>&1 &
   echo $! > "$RUN/servers.pid"
-  for i in $(seq 1 30); do (echo > /dev/tcp/127.0.0.1/14330) 2>/dev/null && break; sleep 0.5; done
+  for i in $(seq 1 30); do (echo > /dev/tcp/127.0.0.1/14330 && echo > /dev/tcp/127.0.0.1/8089) 2>/dev/null && break; sleep 0.5; done
 }
 
 if [ "$1" = "stop" ]; then stop; exit 0; fi

@@ -1,5 +1,4 @@
 Imports System.Data.SqlClient
-Imports System.Xml.Linq
 Imports Newtonsoft.Json.Linq
 
 ''' <summary>Calls the started service as a user does, with the ApiKey set in src/Web.config.</summary>
@@ -7,6 +6,8 @@ Public Class Service
     Public Shared ReadOnly BaseUrl As String = If(Environment.GetEnvironmentVariable("SERVICE_URL"), "http://127.0.0.1:8080/")
     Public Shared ReadOnly RepoRoot As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", ".."))
     Public Shared ReadOnly ApiKey As String = Setting("ApiKey")
+    ' unpooled, as the stand-in is restarted by one test
+    Public Shared ReadOnly ConfigConnection As String = Setting("ConnectionStringIXRORIO") & ";Pooling=false"
     Public Shared ReadOnly AttachmentFolder As String = IO.Path.Combine(RepoRoot, "run", "attachments")
 
     Public Shared Function Setting(strName As String) As String
@@ -15,7 +16,7 @@ Public Class Service
 
     ' Sets (or, with Nothing, removes) a Config value in the IXRORIO database, as an admin does
     Public Shared Sub SetConfig(strKey As String, strValue As String)
-        Using cnn As New SqlConnection(Setting("ConnectionStringIXRORIO"))
+        Using cnn As New SqlConnection(ConfigConnection)
             cnn.Open()
             Using cmd As New SqlCommand("DELETE FROM [Config] WHERE [fldConfigKey] = @Key", cnn)
                 cmd.Parameters.AddWithValue("@Key", strKey)

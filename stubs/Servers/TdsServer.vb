@@ -3,7 +3,6 @@
 ' The SQL the service sends is handed to SQLite as it is, but for OUTPUT Inserted.…, which becomes
 ' RETURNING …. It answers SQL batches and sp_executesql RPC calls; it has no encryption.
 Imports System.IO
-Imports System.Net
 Imports System.Net.Sockets
 Imports System.Text
 Imports System.Text.RegularExpressions
@@ -23,18 +22,7 @@ Public Class TdsServer
         Directory.CreateDirectory(strDataDir)
     End Sub
 
-    Public Sub Start(intPort As Integer)
-        Dim listener As New TcpListener(IPAddress.Loopback, intPort)
-        listener.Start()
-        Dim t = Task.Run(Sub()
-                             Do
-                                 Dim client = listener.AcceptTcpClient()
-                                 Task.Run(Sub() Serve(client))
-                             Loop
-                         End Sub)
-    End Sub
-
-    Private Sub Serve(client As TcpClient)
+    Public Sub Serve(client As TcpClient)
         Dim db As SqliteConnection = Nothing
         Dim columnTypes As Dictionary(Of String, String) = Nothing
         Using client
