@@ -290,7 +290,9 @@ Public Class TdsServer
         For i = 0 To names.Length - 1
             Dim strDeclared As String = Nothing
             If Not columnTypes.TryGetValue(names(i), strDeclared) Then strDeclared = ""
-            Dim sample = rows.Select(Function(r) r(i)).FirstOrDefault(Function(v) Not TypeOf v Is DBNull)
+            Dim intColumn = i
+            Dim values = rows.Select(Function(r) r(intColumn)).ToList()
+            Dim sample = values.FirstOrDefault(Function(v) Not TypeOf v Is DBNull)
             If strDeclared.StartsWith("uniqueidentifier") Then
                 kinds(i) = "guid"
             ElseIf strDeclared = "int" Then
@@ -301,7 +303,7 @@ Public Class TdsServer
                 kinds(i) = "bigint"
             ElseIf strDeclared = "" AndAlso TypeOf sample Is Double Then
                 kinds(i) = "float"
-            ElseIf rows.Any(Function(r) TypeOf r(i) Is String AndAlso CStr(r(i)).Length > 4000) Then
+            ElseIf values.Any(Function(v) TypeOf v Is String AndAlso CStr(v).Length > 4000) Then
                 kinds(i) = "nvarcharmax"
             Else
                 kinds(i) = "nvarchar"
