@@ -17,8 +17,8 @@ Namespace Smtp
     ' PLAIN or LOGIN, whichever the server offers
     Public Class SmtpAuthProviderUserPass
         Inherits SmtpAuthProvider
-        Private ReadOnly m_strUser As String
-        Private ReadOnly m_strPassword As String
+        Protected ReadOnly m_strUser As String
+        Protected ReadOnly m_strPassword As String
 
         Public Sub New(strUser As String, strPassword As String)
             m_strUser = strUser
@@ -38,18 +38,16 @@ Namespace Smtp
         End Function
     End Class
 
+    ' XOAUTH2 with the user and an access token in place of the password
     Public Class SmtpAuthProviderXOAuth2
-        Inherits SmtpAuthProvider
-        Private ReadOnly m_strUser As String
-        Private ReadOnly m_strAccessToken As String
+        Inherits SmtpAuthProviderUserPass
 
         Public Sub New(strUser As String, strAccessToken As String)
-            m_strUser = strUser
-            m_strAccessToken = strAccessToken
+            MyBase.New(strUser, strAccessToken)
         End Sub
 
         Friend Overrides Function AuthenticateAsync(client As MailKit.Net.Smtp.SmtpClient) As Task
-            Return client.AuthenticateAsync(New SaslMechanismOAuth2(m_strUser, m_strAccessToken))
+            Return client.AuthenticateAsync(New SaslMechanismOAuth2(m_strUser, m_strPassword))
         End Function
     End Class
 
