@@ -72,9 +72,9 @@ Public Class clstAttachments
 
         strSQL = "SELECT * FROM [Attachments] WHERE [TransactionID] = @OrderID"
         Using scCommand As SqlClient.SqlCommand = New SqlClient.SqlCommand(strSQL, scConnection)
-            ' The order ID is sent as a Long, while TransactionID is read back with GetString. Any
-            ' match depends on SQL Server comparing the two types.
-            scCommand.Parameters.Add(New SqlClient.SqlParameter("@OrderID", lngOrderID))
+            ' TransactionID is a string column, so the order ID is sent as a string: compared with a
+            ' number, SQL Server would convert every stored TransactionID to bigint.
+            scCommand.Parameters.Add(New SqlClient.SqlParameter("@OrderID", lngOrderID.ToString()))
             Using drReader As SqlClient.SqlDataReader = scCommand.ExecuteReader()
                 If drReader.HasRows Then
                     While drReader.Read()
@@ -444,7 +444,7 @@ Public Class clstAttachments
 
         strSQL = "SELECT * FROM [Attachments] WHERE [TransactionID] = @OrderID"
         Using scCommand As SqlClient.SqlCommand = New SqlClient.SqlCommand(strSQL, scConnection)
-            scCommand.Parameters.Add(New SqlClient.SqlParameter("@OrderID", lngOrderID))
+            scCommand.Parameters.Add(New SqlClient.SqlParameter("@OrderID", lngOrderID.ToString()))
             Using drReader As SqlClient.SqlDataReader = Await scCommand.ExecuteReaderAsync()
                 If drReader.HasRows Then
                     While drReader.Read()

@@ -10,9 +10,9 @@ Public Class DatabaseTests
         Check.Equal("""-1""", Service.Call200(HttpMethod.Get, "SMS/TestIXRORIODatabase"))
     End Sub
 
-    Private Shared Function Attach(strOrder As String, strFileName As String, data As Byte()) As JToken
+    Private Shared Function Attach(strOrder As String, strFileName As String, data As Byte(), Optional strType As String = "Order") As JToken
         Dim body As New JObject From {
-            {"AttachmentID", Guid.NewGuid()}, {"TransactionType", "Order"}, {"TransactionID", strOrder},
+            {"AttachmentID", Guid.NewGuid()}, {"TransactionType", strType}, {"TransactionID", strOrder},
             {"FileName", strFileName}, {"FileType", "jpg"}, {"FileIndex", 2}, {"CreatedDate", New DateTime(2026, 12, 1, 8, 30, 15)},
             {"FileData", Convert.ToBase64String(data)}}
         Dim result = Service.Json(HttpMethod.Post, "SMS/AttachImage", New StringContent(body.ToString(), Text.Encoding.UTF8, "application/json"))
@@ -61,6 +61,8 @@ Public Class DatabaseTests
         UseAttachmentFolder()
         Dim strOrder = CStr(DateTime.UtcNow.Ticks Mod 1000000000)
         Dim ids = {Attach(strOrder, Guid.NewGuid().ToString() & ".jpg", {1}), Attach(strOrder, Guid.NewGuid().ToString() & ".jpg", {2})}.Select(Function(r) CStr(r("Result"))).OrderBy(Function(s) s)
+        ' another type's TransactionID that is no number does not break the list
+        Attach("INV-" & strOrder, Guid.NewGuid().ToString() & ".jpg", {3}, "Invoice")
         Dim rows = Service.Json(HttpMethod.Get, "SMS/GetAttachedImages?OrderID=" & strOrder)
         Check.Equal(String.Join(",", ids), String.Join(",", rows.Select(Function(r) CStr(r("AttachmentID"))).OrderBy(Function(s) s)))
         Check.Equal("[]", Service.Call200(HttpMethod.Get, "SMS/GetAttachedImages?OrderID=999999999999"))

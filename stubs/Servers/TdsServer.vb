@@ -238,6 +238,22 @@ Public Class TdsServer
             If m.Success Then
                 strSql = strSql.Remove(m.Index, m.Length).Insert(m.Index, "VALUES" & m.Groups(2).Value & " RETURNING " & Regex.Replace(m.Groups(1).Value, "\bInserted\.", "", RegexOptions.IgnoreCase))
             End If
+            ' As on SQL Server, a character column compared with a number takes the number's type:
+            ' a value there that is no number fails the statement
+            For Each c As Match In Regex.Matches(strSql, "\bFROM\s+\[?(\w+)\]?\s+WHERE\s+\[?(\w+)\]?\s*=\s*(@\w+)", RegexOptions.IgnoreCase)
+                Dim strType As String = Nothing
+                If params.Any(Function(p) String.Equals(p.Key, c.Groups(3).Value, StringComparison.OrdinalIgnoreCase) AndAlso (TypeOf p.Value Is Long OrElse TypeOf p.Value Is Integer)) AndAlso
+                        columnTypes.TryGetValue(c.Groups(2).Value, strType) AndAlso strType.Contains("char") Then
+                    Using check = db.CreateCommand()
+                        check.CommandText = "SELECT [" & c.Groups(2).Value & "] FROM [" & c.Groups(1).Value & "]"
+                        Using r = check.ExecuteReader()
+                            While r.Read()
+                                If Not r.IsDBNull(0) AndAlso Not Long.TryParse(r.GetString(0), Nothing) Then Throw New InvalidCastException("Conversion failed when converting the nvarchar value '" & r.GetString(0) & "' to data type bigint.")
+                            End While
+                        End Using
+                    End Using
+                End If
+            Next
             Select Case Regex.Match(strSql, "^\s*(\w+)").Groups(1).Value.ToUpperInvariant()
                 Case "INSERT" : intCmd = &HC3
                 Case "UPDATE" : intCmd = &HC5
