@@ -42,7 +42,7 @@ Public Class clstGeneral
             cnn.Open()
             Try
                 Using db As New SqlCommand(strSQL, cnn)
-                    intResult = db.ExecuteNonQuery()
+                    intResult = db.ExecuteScalar()
                 End Using
             Finally
                 cnn.Close()

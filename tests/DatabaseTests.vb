@@ -3,11 +3,11 @@ Imports Newtonsoft.Json.Linq
 ''' <summary>J3-J8: the database checks and the order attachments, through the SQL Server stand-in.</summary>
 Public Class DatabaseTests
     Public Shared Sub SmsDatabaseCheck()
-        Check.Equal("""-1""", Service.Call200(HttpMethod.Get, "SMS/TestSMSDatabase"))
+        Check.Equal("""1""", Service.Call200(HttpMethod.Get, "SMS/TestSMSDatabase"))
     End Sub
 
     Public Shared Sub IxrorioDatabaseCheck()
-        Check.Equal("""-1""", Service.Call200(HttpMethod.Get, "SMS/TestIXRORIODatabase"))
+        Check.Equal("""1""", Service.Call200(HttpMethod.Get, "SMS/TestIXRORIODatabase"))
     End Sub
 
     Private Shared Function Attach(strOrder As String, strFileName As String, data As Byte(), Optional strType As String = "Order") As JToken
