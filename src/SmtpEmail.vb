@@ -199,8 +199,8 @@ Public Class SmtpEmail
       ' branch, so username and password login is the default.
       Case String.Empty, "plain"
         strSMTPHost = clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPServer")
-        Integer.TryParse(clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPPort"), intSMTPPort)
-        Boolean.TryParse(clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPStartTLS"), blnSMTPEnableSSL)
+        If Not Integer.TryParse(clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPPort"), intSMTPPort) Then intSMTPPort = 587
+        If Not Boolean.TryParse(clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPStartTLS"), blnSMTPEnableSSL) Then blnSMTPEnableSSL = True
         strSMTPUser = clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPUser")
         ' SMTPPassword is stored encrypted. An empty value is passed on as an empty password
         ' without decryption.
@@ -218,8 +218,8 @@ Public Class SmtpEmail
       ' No user or password is read, so any stored credentials are ignored for this method.
       Case "noauth"
         strSMTPHost = clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPServer")
-        Integer.TryParse(clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPPort"), intSMTPPort)
-        Boolean.TryParse(clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPStartTLS"), blnSMTPEnableSSL)
+        If Not Integer.TryParse(clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPPort"), intSMTPPort) Then intSMTPPort = 587
+        If Not Boolean.TryParse(clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPStartTLS"), blnSMTPEnableSSL) Then blnSMTPEnableSSL = True
 
         '
         ' Connect to SMTP(S) server using no credentials, the SMTP server will figure out the user based on its configuration
@@ -231,8 +231,8 @@ Public Class SmtpEmail
 
       Case "msoauth2"
         strSMTPHost = clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPServer")
-        Integer.TryParse(clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPPort"), intSMTPPort)
-        Boolean.TryParse(clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPStartTLS"), blnSMTPEnableSSL)
+        If Not Integer.TryParse(clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPPort"), intSMTPPort) Then intSMTPPort = 587
+        If Not Boolean.TryParse(clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPStartTLS"), blnSMTPEnableSSL) Then blnSMTPEnableSSL = True
         ' SMTPUser is the mailbox named in the XOAUTH2 login and must match the account the token
         ' was authorized for.
         strSMTPUser = clstGeneral.ConfigValue(g_strConnectionStringIXRORIO, "SMTPUser")

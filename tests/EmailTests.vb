@@ -67,6 +67,26 @@ Public Class EmailTests
         Next
     End Sub
 
+    ' Unset, SMTPStartTLS and SMTPPort keep their defaults: STARTTLS (which the stand-in lacks) and 587
+    Public Shared Sub UnsetStartTlsAndPortKeepDefaults()
+        UseMethod("plain")
+        Service.SetConfig("SMTPStartTLS", Nothing)
+        Check.That(ErrorOf("No TLS " & Guid.NewGuid().ToString()).Contains("STARTTLS"), "no login without STARTTLS")
+
+        Service.SetConfig("SMTPStartTLS", "false")
+        Service.SetConfig("SMTPPort", Nothing)
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 587)
+        listener.Start()
+        Try
+            Dim accepted = listener.AcceptTcpClientAsync()
+            accepted.ContinueWith(Sub(t) t.Result.Close(), TaskContinuationOptions.OnlyOnRanToCompletion)
+            ErrorOf("Port " & Guid.NewGuid().ToString())
+            Check.Equal(TaskStatus.RanToCompletion, accepted.Status, "connected to port 587")
+        Finally
+            listener.Stop()
+        End Try
+    End Sub
+
     Public Shared Sub MissingFieldSendsNothing()
         UseMethod("plain")
         For Each strField In {"SmtpFrom", "To", "Subject", "Message"}
