@@ -13,6 +13,9 @@ Public Class Security
     ' but the are not only DES-related encryption algorithm
     Private Shared mCSP As System.Security.Cryptography.SymmetricAlgorithm
 
+    ' The named key container keeps one RSA key pair, so RSADecrypt has the key RSAEncrypt used
+    Private Shared mRSAParams As New System.Security.Cryptography.CspParameters With {.KeyContainerName = "FentaNex"}
+
 
     ' encrypt given a string with DES encryption algorithm
     Public Shared Function DESEncryptString(strData As String) As String
@@ -112,17 +115,17 @@ Public Class Security
     ' Public Key Encrypt - Private Key Decrypt
     Public Shared Function RSAEncrypt(ByVal strData As String) As String
         Try
-            Dim ByteConverter As New System.Text.ASCIIEncoding
+            Dim ByteConverter As New System.Text.UTF8Encoding
 
             Dim bytToEncrypt As Byte()
             Dim bytEncrypted As Byte()
 
             bytToEncrypt = ByteConverter.GetBytes(strData)
 
-            Dim rsa As New System.Security.Cryptography.RSACryptoServiceProvider
+            Dim rsa As New System.Security.Cryptography.RSACryptoServiceProvider(mRSAParams)
 
             bytEncrypted = rsa.Encrypt(bytToEncrypt, False)
-            Return ByteConverter.GetString(bytEncrypted)
+            Return Convert.ToBase64String(bytEncrypted)
 
         Catch ex As Exception
             Throw ex
@@ -133,14 +136,14 @@ Public Class Security
     ' Public Key Encrypt - Private Key Decrypt
     Public Shared Function RSADecrypt(ByVal strData As String) As String
         Try
-            Dim ByteConverter As New System.Text.ASCIIEncoding
+            Dim ByteConverter As New System.Text.UTF8Encoding
 
             Dim bytToDecrypt As Byte()
             Dim bytDecrypted As Byte()
 
-            bytToDecrypt = ByteConverter.GetBytes(strData)
+            bytToDecrypt = Convert.FromBase64String(strData)
 
-            Dim rsa As New System.Security.Cryptography.RSACryptoServiceProvider
+            Dim rsa As New System.Security.Cryptography.RSACryptoServiceProvider(mRSAParams)
 
             bytDecrypted = rsa.Decrypt(bytToDecrypt, False)
             Return ByteConverter.GetString(bytDecrypted)
