@@ -1,4 +1,4 @@
-''' <summary>J1 health check and J2 API key gate.</summary>
+''' <summary>The health check and the API key gate.</summary>
 Public Class ApiTests
     Public Shared Sub HealthCheckAnswers()
         Check.Equal("""Test Successful!""", Service.Call200(HttpMethod.Get, "SMS/Test"))

@@ -1,6 +1,6 @@
 Imports Newtonsoft.Json.Linq
 
-''' <summary>J3-J8: the database checks and the order attachments, through the SQL Server stand-in.</summary>
+''' <summary>The database checks and the order attachments, through the SQL Server stand-in.</summary>
 Public Class DatabaseTests
     Public Shared Sub SmsDatabaseCheck()
         Check.Equal("""1""", Service.Call200(HttpMethod.Get, "SMS/TestSMSDatabase"))

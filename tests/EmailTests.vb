@@ -2,7 +2,7 @@ Imports Existco.OAuth2.Core
 Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
-''' <summary>J9: the "no product" e-mail by each SMTPAuthMethod, read back from the stand-ins.</summary>
+''' <summary>The "no product" e-mail by each SMTPAuthMethod, read back from the stand-ins.</summary>
 Public Class EmailTests
     Private Shared ReadOnly MailFolder As String = IO.Path.Combine(Service.RepoRoot, "run", "mail")
 
