@@ -40,8 +40,7 @@ Public Class ApiKeyHandler
             Return httpRequestMessage.CreateResponse(HttpStatusCode.Forbidden, "Invalid Api Key")
         End If
 
-        Dim response = Await MyBase.SendAsync(httpRequestMessage, cancellationToken)
-        Return response
+        Return Await MyBase.SendAsync(httpRequestMessage, cancellationToken)
     End Function
 
 End Class

@@ -8,14 +8,14 @@ Public Class clstGeneral
             "FROM CONFIG " & _
             "WHERE fldConfigKey = @Key;"
 
-        Using dbTest As New SqlCommand(strSQL, cnn)
-            dbTest.Parameters.Add(New SqlParameter("Key", strKey))
+        Using dbConfig As New SqlCommand(strSQL, cnn)
+            dbConfig.Parameters.Add(New SqlParameter("Key", strKey))
 
-            Dim drTest As SqlDataReader = dbTest.ExecuteReader()
-            While drTest.Read
-                strResult = If(drTest.IsDBNull(0), "", drTest.GetString(0))
+            Dim drConfig As SqlDataReader = dbConfig.ExecuteReader()
+            While drConfig.Read
+                strResult = If(drConfig.IsDBNull(0), "", drConfig.GetString(0))
             End While
-            drTest.Close()
+            drConfig.Close()
         End Using
 
         Return strResult
